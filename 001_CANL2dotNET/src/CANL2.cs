@@ -59,12 +59,13 @@ namespace CANL2dotNET
         {
             PARAM_CLASS param = new PARAM_CLASS();
             int ret = 0;
+            CANEventDelegate handler = CANEvent;
 
-            if (CANEvent != null)
+            if (handler != null)
             {
                 ret = CANL2_read_ac(param);
                 if (ret != 0)
-                    CANEvent(param, ret);
+                    handler(param, ret);
             }
             return ret;
         }
@@ -101,6 +102,9 @@ namespace CANL2dotNET
 
                     if (returnValue != CANL2.INIL2_SUCCESSFUL)
                     {
+                        m_Thread.Dispose();
+                        temp.M_INT();
+                        can_chan.M_STRING();
                         return returnValue;
                     }
                 }
