@@ -78,7 +78,7 @@ namespace CANL2dotNET
             // if the event cannot be created, and -702 if the native call throws. On success the
             // handle is stored and the event thread is started.
             int returnValue;
-            UM_INT temp = new UM_INT(0); ;
+            UM_INT temp = new UM_INT(0);
             UM_STRING can_chan = new UM_STRING(ChannelName);
 
             if (m_channelHandle == CANL2.MAXUINT)
@@ -153,7 +153,7 @@ namespace CANL2dotNET
 
         public int CANL2_reset_chip()
         {
-            int ret = CANL2.INIL2_SUCCESSFUL;;
+            int ret = CANL2.INIL2_SUCCESSFUL;
 
             // If the reset fails, its code is returned and the event is not registered again.
             ret = CANL2.CANL2_reset_chip(m_channelHandle);
